@@ -2,6 +2,7 @@
 ' a client with a sale of two installments of 100.000 guaraníes, due in January and February.
 Public Class CobranzasTests
     ReadOnly cobranzas As New SentCobranzas.Cobranzas
+    Dim fechaCobro As String = "16/12/2026"
 
     Public Sub New()
         CultureInfo.DefaultThreadCurrentCulture = New CultureInfo("es-PY")
@@ -85,7 +86,7 @@ Public Class CobranzasTests
         For i As Integer = 0 To importes.Length - 1
             formas.Rows.Add(importes(i).ToString("N0"), "1", "1", 1, 1, 0, importes(i), 0, 1, i + 1)
         Next
-        Return cobranzas.Modificar(1, 1, 1, 1, 1, "001-0001", "1", "16/12/2026", 0, 1, "1", "1", 1, 1, formas, cuotas, Nothing, Nothing, Nothing, Nothing, 0, 0)
+        Return cobranzas.Modificar(1, 1, 1, 1, 1, "001-0001", "1", fechaCobro, 0, 1, "1", "1", 1, 1, formas, cuotas, Nothing, Nothing, Nothing, Nothing, 0, 0)
     End Function
 
     ' What the form does to undo: the applied installments of ReciboAplicado_Facturas and _Pagare.
@@ -154,6 +155,15 @@ Public Class CobranzasTests
         Assert.Equal(80000D, Saldo(2))
         Assert.Equal("7|1|50000.00", Lista("SELECT CODPAGARE, NUMEROCUOTA, IMPORTE FROM FACTURAAFECTADA2"))
         Assert.Equal(7D, Numero("SELECT TIPOAFECTADO FROM APLICACIONRECIBO WHERE CODAFECTADA = 1 AND CODVENTA = 0"))
+    End Sub
+
+    <Fact>
+    Public Sub Modificar_SinFechaDeCobroAplicaConLaFechaCeroDeSqlServer()
+        fechaCobro = Nothing
+        Assert.True(Aplicar(130000))
+        Assert.Equal(0D, Saldo(1))
+        Assert.Equal(70000D, Saldo(2))
+        Assert.Equal(New DateTime(1900, 1, 1), Valor("SELECT MAX(FECHAAPLICACION) FROM APLICACIONRECIBO"))
     End Sub
 
     <Fact>

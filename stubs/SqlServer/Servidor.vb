@@ -112,7 +112,12 @@ Public Class Sesion
     Private Sub Login()
         Try
             db.Open()
-            Using cmd As New MySqlCommand("SET SESSION sql_mode = CONCAT(@@sql_mode, ',PIPES_AS_CONCAT,NO_BACKSLASH_ESCAPES')", db)
+            ' Not strict, so that '' for a DATETIME is stored, as SQL Server stores it as 1900-01-01; MariaDB
+            ' keeps it as its zero date, which Filas gives back as 1900-01-01. This also lets through, where
+            ' SQL Server gives an error: text that is too long (cut), a number out of range
+            ' (clipped), text that is no number or date (0 or the zero date), and division by zero (NULL).
+            ' A style-103 CONVERT of the zero date reads 00/00/0000. Syntax errors are errors still.
+            Using cmd As New MySqlCommand("SET SESSION sql_mode = 'PIPES_AS_CONCAT,NO_BACKSLASH_ESCAPES,NO_ENGINE_SUBSTITUTION'", db)
                 cmd.ExecuteNonQuery()
             End Using
         Catch ex As MySqlException
@@ -307,6 +312,8 @@ Public Class Sesion
                         Bytes(BitConverter.GetBytes(Convert.ToDouble(valor)))
                     Case TypeCode.DateTime
                         Dim fecha As DateTime = CDate(valor)
+                        ' MariaDB's zero date (read as DateTime.MinValue) stands for SQL Server's 1900-01-01.
+                        If fecha = DateTime.MinValue Then fecha = New DateTime(1900, 1, 1)
                         Bytes({8})
                         Bytes(BitConverter.GetBytes((fecha.Date - New DateTime(1900, 1, 1)).Days))
                         Bytes(BitConverter.GetBytes(CInt(Math.Round(fecha.TimeOfDay.TotalMilliseconds * 0.3))))

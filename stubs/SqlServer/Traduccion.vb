@@ -1,5 +1,5 @@
 ' Part of the stand-in for Microsoft SQL Server: rewrites the T-SQL that SentCobranzas sends into
-' MariaDB's dialect (the session runs with PIPES_AS_CONCAT and NO_BACKSLASH_ESCAPES).
+' MariaDB's dialect (the session runs with PIPES_AS_CONCAT and NO_BACKSLASH_ESCAPES, not strict).
 Public Module Traduccion
     Const Literal As String = "('(?:[^']|'')*')"
     Const Opciones As RegexOptions = RegexOptions.IgnoreCase
