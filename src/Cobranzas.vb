@@ -405,8 +405,9 @@ Public Class Cobranzas
                         cmd.ExecuteNonQuery()
                     End If
                     sql = ""
-                    sql = "UPDATE COBRANZAS SET SALDORECIBO = SALDORECIBO + " & ImporteMovimiento & " " & _
-                    "WHERE CODCOBRANZA = " & tableDetaAplicada.Rows(idx).Item("CodCobranza") & " AND CODEMPRESA = " & CodEmpresa & ""
+                    sql = "UPDATE COBRANZAS SET SALDOCOBRO = SALDOCOBRO + " & ImporteMovimiento & " " & _
+                    "WHERE CODCOBRANZA = " & tableDetaAplicada.Rows(idx).Item("CodCobranza") & " and MON_CODMONEDA = " & tableDetaAplicada.Rows(idx).Item("CodMoneda") & _
+                    " and CODFORCOBRO = " & tableDetaAplicada.Rows(idx).Item("CodForcobro") & " AND CODEMPRESA = " & CodEmpresa & ""
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
                 Next
