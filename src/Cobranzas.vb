@@ -55,12 +55,12 @@ Public Class Cobranzas
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "GeneraCobro")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
-        Dim CodMonedaPrincipal As Long
-        CodMonedaPrincipal = sentfuncion.Maximo("CODAPLICACION", "APLICACIONRECIBO") + 1
+        Dim CodAplicacion As Long
+        CodAplicacion = sentfuncion.Maximo("CODAPLICACION", "APLICACIONRECIBO") + 1
 
 
-        If CodMonedaPrincipal = 0 Then
-            CodMonedaPrincipal = 1
+        If CodAplicacion = 0 Then
+            CodAplicacion = 1
         End If
         Try
 
@@ -188,7 +188,7 @@ Public Class Cobranzas
                                             sql = ""
                                             sql = "INSERT INTO APLICACIONRECIBO(CODAPLICACION, CODAFECTADA, CODCOBRANZA, CODMONEDA, CODFORCOBRO, FECHAAPLICACION, TIPOAFECTADO, " & _
                                             "COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, COTIZACION1REC, COTIZACION2REC, CODVENTA, CODNUMCUOTA, IMPMONCOBRO) VALUES(" & _
-                                            CodMonedaPrincipal & ", " & CodAfectada2 & "," & CodCobranza & ", " & _
+                                            CodAplicacion & ", " & CodAfectada2 & "," & CodCobranza & ", " & _
                                             detFormaCobro.Rows(i).Item("CodMoneda") & ", " & detFormaCobro.Rows(i).Item("CodTipoCobro") & ", @FECHACOBRO, " & _
                                             DetFactura.Rows(k).Item("CodPagare") & ", " & "" & Cotizacion1Hoy & ", " & Cotizacion2Hoy & ", " & CodUsuario & ", " & CodEmpresa & _
                                             ",  @COTIZACION1REC, @COTIZACION2REC, " & DetFactura.Rows(k).Item("Codventa") & ", " & DetFactura.Rows(k).Item("Cuota") & _
@@ -238,7 +238,7 @@ Public Class Cobranzas
                                             sql = ""
                                             sql = "INSERT INTO APLICACIONRECIBO(CODAPLICACION, CODAFECTADA, CODCOBRANZA, CODMONEDA, CODFORCOBRO, FECHAAPLICACION, TIPOAFECTADO, " & _
                                             "COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, COTIZACION1REC, COTIZACION2REC, CODVENTA, CODNUMCUOTA, IMPMONCOBRO) VALUES(" & _
-                                            CodMonedaPrincipal & ", " & CodAfectada2 & ", " & CodCobranza & ",  " & _
+                                            CodAplicacion & ", " & CodAfectada2 & ", " & CodCobranza & ",  " & _
                                             detFormaCobro.Rows(i).Item("CodMoneda") & ", " & detFormaCobro.Rows(i).Item("CodTipoCobro") & ", @FECHACOBRO, " & _
                                             DetFactura.Rows(k).Item("CodPagare") & ", " & "" & Cotizacion1Hoy & ", " & Cotizacion2Hoy & ", " & CodUsuario & ", " & CodEmpresa & _
                                             ",  @COTIZACION1REC, @COTIZACION2REC," & DetFactura.Rows(k).Item("Codventa") & ", " & DetFactura.Rows(k).Item("Cuota") & _
@@ -294,7 +294,7 @@ Public Class Cobranzas
         myTrans = Cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CobranzasEliminar")
         cmd.Connection = Cnn
         cmd.Transaction = myTrans
-        Dim CodAplicada, CodigoCuota, TipoAfectado As Long
+        Dim CodAplicada, CodigoAfectada, TipoAfectado As Long
         Dim PrimaryKeyColumn As DataColumn
         Dim PrimaryKeyColumn1 As DataColumn
         Dim PrimaryKeyColumn2 As DataColumn
@@ -388,19 +388,19 @@ Public Class Cobranzas
             cmd.ExecuteNonQuery()
             If tableDetaAplicada.Rows.Count > 0 Then
                 For idx = 0 To tableDetaAplicada.Rows.Count - 1
-                    CodigoCuota = tableDetaAplicada.Rows(idx).Item("Codafectada")
+                    CodigoAfectada = tableDetaAplicada.Rows(idx).Item("Codafectada")
                     TipoAfectado = tableDetaAplicada.Rows(idx).Item("TipoAfectado")
                     ImporteMovimiento = CStr(tableDetaAplicada.Rows(idx).Item("ImporteMonedaCobro"))
                     ImporteMovimiento = ImporteMovimiento.Replace(".", "")
                     ImporteMovimiento = ImporteMovimiento.Replace(",", ".")
                     If TipoAfectado = 0 Then
                         sql = ""
-                        sql = "DELETE FROM FACTURAAFECTADA WHERE CODAFECTADA = " & CodigoCuota & ""
+                        sql = "DELETE FROM FACTURAAFECTADA WHERE CODAFECTADA = " & CodigoAfectada & ""
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
                     Else
                         sql = ""
-                        sql = "DELETE FROM FACTURAAFECTADA2 WHERE CODAFECTADA2 = " & CodigoCuota & ""
+                        sql = "DELETE FROM FACTURAAFECTADA2 WHERE CODAFECTADA2 = " & CodigoAfectada & ""
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
                     End If
