@@ -48,7 +48,6 @@ Public Class Cobranzas
         Dim CodMoneda, Cuota, CodAfectada2 As Long
         Dim SaldoRecibo, ImporteCuota, CotizacionDebito, CotizacionDia, Cotizacion1, Cotizacion2 As Decimal
         Dim ImporteCobro, Cotizacion1Hoy, Cotizacion2Hoy, Cotizacion1Rec, Cotizacion2Rec As String
-        Cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim myTrans As SqlTransaction
@@ -287,7 +286,6 @@ Public Class Cobranzas
 
     Public Function EliminarAplicacionRecibo(ByVal valor_de_la_clave_primaria As String, ByVal DetFactura As DataTable, ByVal CodEmpresa As Long) As Boolean
 
-        Cnn = New SqlConnection
         Dim ser As New BD.ABD
         Cnn = ser.Abrir
         Dim cmd As SqlCommand = Cnn.CreateCommand
@@ -438,9 +436,7 @@ Public Class Cobranzas
 
     Public Function DsRecorrerCodigo(ByVal empcodigo As Long, ByVal TIPOCOBRO1 As String, ByVal TIPOCOBRO2 As String) As DataSet
         Dim clases As New BD.ABD
-        Cnn = New SqlConnection
         Cnn = clases.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT C.CODCOBRANZA FROM COBRANZAS C WHERE C.CODEMPRESA = " & empcodigo & " AND C.TIPCOBRO BETWEEN @TIPOCOBRO1 AND @TIPOCOBRO2 GROUP BY C.CODCOBRANZA"
         da = New SqlDataAdapter(sql, cnn)
@@ -453,7 +449,6 @@ Public Class Cobranzas
     End Function
 
     Public Function DsRecorrerDescripcion(ByVal Codigo_de_Busqueda As Long, ByVal EmpCodigo As Long) As DataSet
-        Cnn = New SqlConnection
         Dim clase As New BD.ABD
         Cnn = clase.Abrir
         sql = " "
@@ -487,7 +482,6 @@ Public Class Cobranzas
         "WHERE CO.CODCOBRANZA = " & Codigo_de_Busqueda & " AND CO.CODEMPRESA = @EMPRE " & vbNewLine & _
         "GROUP BY CO.CODCOBRANZA"
 
-        da = New SqlDataAdapter
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
         da.Fill(ds)
@@ -496,7 +490,6 @@ Public Class Cobranzas
         Return ds
     End Function
     Public Function Cobranzas_FormaCobro(ByVal CodCobranza As Long, ByVal CodEmpresa As Long) As SqlDataReader
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = " "
         sql = "DECLARE @EMPRE NUMERIC(9) " & _
@@ -530,7 +523,6 @@ Public Class Cobranzas
         Return dr
     End Function
     Public Function Cobranzas_FacturaAfectada(ByVal CodCobranza As Long, ByVal CodEmpresa As Long) As SqlDataReader
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = " "
         sql = "DECLARE @EMPRE NUMERIC(9), @CODCOBRANZA  NUMERIC(18) SET @EMPRE = " & CodEmpresa & " SET @CODCOBRANZA = " & CodCobranza & "" & _
@@ -560,7 +552,6 @@ Public Class Cobranzas
 
 
     Public Function ReciboAplicado_Facturas(ByVal CodCobranza As Long, ByVal CodEmpresa As Long) As SqlDataReader
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = " "
         sql = "DECLARE @EMPRE NUMERIC(9), @CODCOBRANZA  NUMERIC(18) SET @EMPRE = " & CodEmpresa & " SET @CODCOBRANZA = " & CodCobranza & "" & _
@@ -593,7 +584,6 @@ Public Class Cobranzas
 
 
     Public Function ReciboAplicado_Pagare(ByVal CodCobranza As Long, ByVal CodEmpresa As Long) As SqlDataReader
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = " "
         sql = "DECLARE @EMPRE NUMERIC(9), @CODCOBRANZA  NUMERIC(18) SET @EMPRE = " & CodEmpresa & " SET @CODCOBRANZA = " & CodCobranza & " " & _
@@ -622,7 +612,6 @@ Public Class Cobranzas
         Return dr
     End Function
     Public Function Cobranzas_PagareAfectado(ByVal CodCobranza As Long, ByVal CodEmpresa As Long) As SqlDataReader
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = " "
         sql = "DECLARE @EMPRE NUMERIC(9), @CODCOBRANZA  NUMERIC(18) SET @EMPRE = " & CodEmpresa & " SET @CODCOBRANZA = " & CodCobranza & " " & _
@@ -651,10 +640,8 @@ Public Class Cobranzas
     End Function
 
     Public Function DsRecorrerCodigoReten(ByVal codcobranza As Long, ByVal empcodigo As Long) As DataSet
-        Cnn = New SqlConnection
         Dim rec As New BD.ABD
         Cnn = rec.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT CRT.CODCOMPRARETEN, CRT.FECHA, CRT.CONCEPTO, CRT.VALORRENTA, CRT.VALORRENTA2, CRT.VALORIVA, CRT.MONTO, CRT.BASE, CRT.IMPORTE, CRT.RESPONSABLE, CRT.RUCCI, CRT.NUMCOMPRARETEN, CR.CODMONEDA, CR.CODFORCOBRO" & _
         " FROM COBRORETENCION CRT, COBRORETEN CR WHERE CRT.CODCOMPRARETEN = CR.CODCOMPRARETEN AND CR.CODCOBRANZA = " & codcobranza & " AND CRT.CODEMPRESA = " & empcodigo & " "
@@ -667,10 +654,8 @@ Public Class Cobranzas
     End Function
 
     Public Function DsRecorrerRetencion(ByVal codcomprareten As Long, ByVal empcodigo As Long) As DataSet
-        Cnn = New SqlConnection
         Dim rec As New BD.ABD
         Cnn = rec.Abrir
-        da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT CTR.CODCOMPRARETEN, CTR.CODTIPORETEN, RTRIM(TR.NUMTIPORETEN) AS NUMTIPORETEN, RTRIM(TR.DESTIPORETEN) AS DESTIPORETEN, CTR.IMPORTE, CTR.PORCENTAJE" & _
         " FROM COBROTIPORETEN CTR, TIPORETENCION TR WHERE CTR.CODEMPRESA = " & empcodigo & " AND CTR.CODCOMPRARETEN = " & codcomprareten & " AND CTR.CODTIPORETEN = TR.CODTIPORETEN ", cnn)
         ds = New DataSet
@@ -681,10 +666,8 @@ Public Class Cobranzas
     End Function
 
     Public Function DsCargarCheque(ByVal codcobranza As Long, ByVal codmoneda As Long, ByVal codforcobro As Long, ByVal empcodigo As Long) As DataSet
-        Cnn = New SqlConnection
         Dim rec As New BD.ABD
         Cnn = rec.Abrir
-        da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT CH.NUMCHEQUE, CH.CODBANCO, RTRIM(BA.NUMBANCO) AS NUMBANCO, RTRIM(BA.DESBANCO) AS DESBANCO, CH.CODMONEDA, RTRIM(MO.NUMMONEDA) AS NUMMONEDA, RTRIM(MO.DESMONEDA) AS DESMONEDA," & _
         " CH.FECHAVCTO, CH.IMPORTE, CH.COTIZACION1, CH.COTIZACION2, CH.LIBRADOR, CH.CODFORCOBRO" & _
         " FROM CHEQUERECIBIDO CH, BANCO BA, MONEDA MO WHERE CH.CODEMPRESA = " & empcodigo & " AND CH.CODCOBRANZA = " & codcobranza & " AND CH.CODBANCO = BA.CODBANCO AND CH.CODMONEDA = MO.CODMONEDA ", cnn)
@@ -696,10 +679,8 @@ Public Class Cobranzas
     End Function
 
     Public Function DsCargarNCredito(ByVal codcobranza As Long, ByVal codmoneda As Long, ByVal codforcobro As Long, ByVal empcodigo As Long) As DataSet
-        Cnn = New SqlConnection
         Dim rec As New BD.ABD
         Cnn = rec.Abrir
-        da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT NC.NUMNOTACREDITO, NC.CODCOMPROBANTE, RTRIM(TC.NUMTIPOCOMPRO) AS NUMTIPOCOMPRO, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE, NC.CODCOBRANZA, NC.CODFORCOBRO, NC.CODMONEDA" & _
         " FROM NOTACREDITO NC, TIPOCOMPROBANTE TC WHERE NC.CODCOBRANZA = " & codcobranza & " AND NC.CODCOMPROBANTE = TC.CODCOMPROBANTE ", cnn)
         ds = New DataSet
@@ -710,10 +691,8 @@ Public Class Cobranzas
     End Function
 
     Public Function DsCargarTarjeta(ByVal codcobranza As Long, ByVal codmoneda As Long, ByVal codforcobro As Long, ByVal empcodigo As Long) As DataSet
-        Cnn = New SqlConnection
         Dim rec As New BD.ABD
         Cnn = rec.Abrir
-        da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT TA.NUMTARJETA, TA.CODTARJETA, RTRIM(TT.NUMTIPOTARJE) AS NUMTIPOTARJE, RTRIM(TT.DESTARJETA) AS DESTARJETA, TA.CODCOBRANZA, TA.CODFORCOBRO, TA.CODMONEDA" & _
         " FROM TARJETA TA, TIPOTARJETA TT WHERE TA.CODCOBRANZA = " & codcobranza & " AND TA.CODTARJETA = TT.CODTARJETA ", cnn)
         ds = New DataSet
@@ -724,10 +703,8 @@ Public Class Cobranzas
     End Function
 
     Public Function DsCargarDefinido(ByVal codcobranza As Long, ByVal codmoneda As Long, ByVal codforcobro As Long, ByVal empcodigo As Long) As DataSet
-        Cnn = New SqlConnection
         Dim rec As New BD.ABD
         Cnn = rec.Abrir
-        da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT RTRIM(D.DESDEFINIDO) AS DESDEFINIDO, D.CODCOBRANZA, D.CODFORCOBRO, D.CODMONEDA" & _
         " FROM DEFINIDOS D WHERE D.CODCOBRANZA = " & codcobranza & " ", cnn)
         ds = New DataSet
@@ -739,9 +716,7 @@ Public Class Cobranzas
 
     'funciones nuevas para la venta
     Public Function Ventas_Debitos(ByVal CodVenta As Long, ByVal CodigoEmpresa As Integer) As DataSet
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "Declare @empre numeric(5), @codventa numeric(18) Set @empre    = " & CodigoEmpresa & " set @codventa = '" & CodVenta & "' " & _
         " select  v.codventa, v.codcliente, v.codmoneda, v.cotizacion1, v.cotizacion2,V.CODCOMPROBANTE, V.NUMVENTA," & _
@@ -764,7 +739,6 @@ Public Class Cobranzas
         Return ds
     End Function
     Public Function Ventas_Debitos_Cuotas(ByVal CodVenta As String, ByVal CodigoEmpresa As Integer) As DataSet
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = ""
         sql = "Declare @empre numeric(5) Set @empre    = " & CodigoEmpresa & " " & _
@@ -786,7 +760,6 @@ Public Class Cobranzas
     End Function
     'funciones nuevas para el pagare
     Public Function Pagares(ByVal CodPagare As Long, ByVal CodEmpresa As Long) As DataSet
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = ""
         sql = "Declare @empre numeric(9), @codpagare numeric(18) Set @empre    = " & CodEmpresa & " set @codpagare = " & CodPagare & " " & _
@@ -807,7 +780,6 @@ Public Class Cobranzas
         Return ds
     End Function
     Public Function PAGARE_CUOTAS(ByVal CodPagare As Long, ByVal CodCuota As Long, ByVal CodEmpresa As Long) As DataSet
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = ""
         sql = "DECLARE @EMPRE NUMERIC(9), @CODPAGARE NUMERIC(18), @CODCUOTA NUMERIC(9) SET @EMPRE = " & CodEmpresa & " SET @CODPAGARE = " & CodPagare & " SET @CODCUOTA = " & CodCuota & "" & _
@@ -824,7 +796,6 @@ Public Class Cobranzas
         Return ds
     End Function
     Public Function Debitos_Cliente(ByVal CodCliente As Long, ByVal CodEmpresa As Long, ByVal MonedaRecibo As Long) As SqlDataReader
-        Cnn = New SqlConnection
         Cnn = ser.Abrir
         sql = " "
         sql = "DECLARE @EMPRE NUMERIC(9), @CODCLIENTE  NUMERIC(18) SET @EMPRE = " & CodEmpresa & " SET @CODCLIENTE = " & CodCliente & "" & _
